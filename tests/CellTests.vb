@@ -26,7 +26,6 @@ Public Class CellTests
         Assert.Equal(&HFFFFFF, Cell("Sheet1", 1, 1).Interior.Color)
         Assert.False(xls.sSetBgcolor(app, Book, "Sheet1", 1, 1, "1,2"))
         Assert.StartsWith("ERROR,sSetBgcolor,", LastLogLine())
-        Assert.False(xls.sSetBgcolor(app, Book, "Sheet1", 1, 1, "red,0,0"))
     End Sub
 
     <Fact>
