@@ -143,8 +143,8 @@ Public Class Worksheet
 
     ''' <summary>The cell at row, col, created when it is not kept yet.</summary>
     Friend Function CellAt(row As Integer, col As Integer) As Cell
-        Dim found As Cell = Nothing
-        If Not Grid.TryGetValue(row * Cell.RowKey + col, found) Then
+        Dim found = Peek(row, col)
+        If found Is Nothing Then
             found = New Cell
             Grid.Add(row * Cell.RowKey + col, found)
         End If
