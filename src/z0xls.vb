@@ -993,11 +993,11 @@ L1:
             End With
 
         Catch ex As System.Exception
-
+            Call ErrAction(rPclsApp.objApp, "sAddImage")
+            Return False
         End Try
 
 
-        ' The result is always True; exceptions from any step above are discarded.
         Return True
     End Function
 
@@ -1014,19 +1014,22 @@ L1:
 
         Dim objSht, objPic As Object
         Dim inserted As Boolean = False
+        Dim tries As Integer = 0
 
         Try
             objSht = rPobjFile.Sheets(vPstrPage)
             ' Link:=True keeps the object linked to the file rather than embedding a copy.
             objPic = objSht.OLEObjects.Add(Filename:=str_imageFilename, Link:=True, DisplayAsIcon:=False)
-            ' Update is retried every 500 ms with no retry limit, so this call returns only once
-            ' an Update succeeds. DoEvents keeps the Windows Forms message loop running meanwhile,
+            ' Update is tried up to ten times, 500 ms apart, so the call fails after about five
+            ' seconds. DoEvents keeps the Windows Forms message loop running meanwhile,
             ' so UI events can re-enter the caller during the wait.
             While Not inserted
                 Try
                     objPic.Update()
                     inserted = True
                 Catch ex As System.Exception
+                    tries += 1
+                    If tries = 10 Then Throw
                     System.Threading.Thread.Sleep(500)
                     Application.DoEvents()
                 End Try
@@ -1041,7 +1044,8 @@ L1:
 
             End With
         Catch ex As System.Exception
-            ' do nothing
+            Call ErrAction(rPclsApp.objApp, "sAddOleObject")
+            Return False
         End Try
         Return True
     End Function
@@ -1061,6 +1065,8 @@ L1:
                 objSht.Shapes(vPstrImgId).Delete()
             End If
         Catch ex As System.Exception
+            Call ErrAction(rPclsApp.objApp, "sShowImage")
+            Return False
         End Try
         Return True
     End Function
@@ -1093,6 +1099,8 @@ L1:
             End With
 
         Catch ex As System.Exception
+            Call ErrAction(rPclsApp.objApp, "sSuperFont")
+            Return False
         End Try
         Return True
     End Function

@@ -45,9 +45,9 @@ Public Class OLEObject
         MyBase.New(owner, "Object", fileName)
     End Sub
 
-    ''' <summary>Succeeds while the linked file is there.</summary>
+    ''' <summary>Reads the linked file again: fails while it is gone or locked.</summary>
     Public Sub Update()
-        If Not File.Exists(FileName) Then Throw New FileNotFoundException("The linked file is gone.", FileName)
+        File.OpenRead(FileName).Dispose()
     End Sub
 
     Public ReadOnly Property ShapeRange As ShapeRange

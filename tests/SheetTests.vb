@@ -98,7 +98,7 @@ Public Class SheetTests
     Public Sub PlacesPicturesAndLinkedObjectsAndDeletesThem()
         Dim image = TempFile({1, 2, 3})
         Assert.True(xls.sAddImage(app, Book, "Sheet1", 2, 3, 5, 4, 100, 50, image))
-        Assert.True(xls.sAddImage(app, Book, "Sheet1", 2, 3, 5, 4, 100, 50, TempFile()))
+        Assert.False(xls.sAddImage(app, Book, "Sheet1", 2, 3, 5, 4, 100, 50, TempFile()))
         Assert.True(xls.sAddOleObject(app, Book, "Sheet1", 3, 1, 1, 2, 0, 0, image))
         Dim shapes = Sheet("Sheet1").ShapeList
         Assert.Equal({"Picture 1", "Object 2"}, shapes.Select(Function(s) s.ShapeName))
@@ -111,8 +111,16 @@ Public Class SheetTests
         Assert.True(xls.sShowImage(app, Book, "Sheet1", "Picture 1", True))
         Assert.Equal(2, shapes.Count)
         Assert.True(xls.sShowImage(app, Book, "Sheet1", "Picture 1", False))
-        Assert.True(xls.sShowImage(app, Book, "Sheet1", "Picture 1", False))
+        Assert.False(xls.sShowImage(app, Book, "Sheet1", "Picture 1", False))
         Assert.Equal({"Object 2"}, shapes.Select(Function(s) s.ShapeName))
+
+        ' A linked file that stays locked fails the call after a few tries; it does not wait forever.
+        Using File.Open(image, FileMode.Open, FileAccess.Read, FileShare.None)
+            Dim adding = Task.Run(Function() xls.sAddOleObject(app, Book, "Sheet1", 1, 1, 0, 0, 0, 0, image))
+            Assert.True(adding.Wait(TimeSpan.FromSeconds(30)))
+            Assert.False(adding.Result)
+        End Using
+        Assert.StartsWith("ERROR,sAddOleObject,", LastLogLine())
         File.Delete(image)
     End Sub
 End Class
