@@ -7,17 +7,17 @@ Public Class z0xlsInfo
   '-----------------------------------------------------------------
 Private MobjApp as object
 
-Private Sub Class_Initialize_Renamed()
+Private Sub Class_Initialize()
 End Sub
 
 Public Sub New()
-Class_Initialize_Renamed
+Class_Initialize
 End Sub
 
 '===================================================================================================
 'class destructor
 '--------------------------------------------------------------------------------------------------
-Private Sub Class_Terminate_Renamed()
+Private Sub Class_Terminate()
 		MobjApp = Nothing
 End Sub
 
@@ -25,7 +25,7 @@ End Sub
 ''' Clearing the reference here only drops it; the application itself is not closed.
 ''' </summary>
 Protected Overrides Sub Finalize()
-  Class_Terminate_Renamed()
+  Class_Terminate()
 		Call MyBase.Finalize()
 End Sub
 
