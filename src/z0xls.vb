@@ -10,7 +10,7 @@ Public Class z0xls
     ''' Reads the Err object set by the On Error handler, so it must be called before anything else
     ''' clears Err. The log line has the form "ERROR,&lt;function name&gt;,&lt;description&gt;".
     ''' </summary>
-    Private Sub ErrAction(ByRef rPudtRpt As Object, ByVal vPstrFuncName As String)
+    Private Sub ErrAction(ByRef rPobjApp As Object, ByVal vPstrFuncName As String)
         Dim strMsg As String
         strMsg = "ERROR," + vPstrFuncName + "," + Err.Description
         z0logger.debug(strMsg)
@@ -1012,20 +1012,20 @@ L1:
                              ByVal dbl_size_y As Double, _
                              ByVal str_imageFilename As String) As Boolean
 
-        Dim objSht, objPic As Object
+        Dim objSht, objOle As Object
         Dim inserted As Boolean = False
         Dim tries As Integer = 0
 
         Try
             objSht = rPobjFile.Sheets(vPstrPage)
             ' Link:=True keeps the object linked to the file rather than embedding a copy.
-            objPic = objSht.OLEObjects.Add(Filename:=str_imageFilename, Link:=True, DisplayAsIcon:=False)
+            objOle = objSht.OLEObjects.Add(Filename:=str_imageFilename, Link:=True, DisplayAsIcon:=False)
             ' Update is tried up to ten times, 500 ms apart, so the call fails after about five
             ' seconds. DoEvents keeps the Windows Forms message loop running meanwhile,
             ' so UI events can re-enter the caller during the wait.
             While Not inserted
                 Try
-                    objPic.Update()
+                    objOle.Update()
                     inserted = True
                 Catch ex As System.Exception
                     tries += 1
@@ -1035,7 +1035,7 @@ L1:
                 End Try
             End While
 
-            With objPic
+            With objOle
                 .Left = objSht.Cells(vPlngPosRow, vPlngPosCol).Left + dbl_add_x
                 .Top = objSht.Cells(vPlngPosRow, vPlngPosCol).Top + dbl_add_y
 
