@@ -1,4 +1,4 @@
-''' <summary>Cells and their formats: J10 to J13, J16 and J18.</summary>
+''' <summary>Cells and their formats.</summary>
 Public Class CellTests
     Inherits Session
 

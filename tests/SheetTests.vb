@@ -1,4 +1,4 @@
-''' <summary>Sheets, pages, imports and shapes: J7 to J9, J14, J15 and J17.</summary>
+''' <summary>Sheets, pages, imports and shapes.</summary>
 Public Class SheetTests
     Inherits Session
 

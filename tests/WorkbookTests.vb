@@ -1,4 +1,4 @@
-''' <summary>The application and its workbooks: J1 to J6, J19 and J20.</summary>
+''' <summary>The application and its workbooks.</summary>
 Public Class WorkbookTests
     Inherits Session
 
